@@ -214,7 +214,7 @@ Public Class LicenseService
                         ) As Integer
         ' Returns 100 when no adapter counts and 101 when the request fails. Otherwise it
         ' returns the number at the start of the server reply, and retMsg gets the rest.
-        Dim web_url As String = "https://auth-server.example/auth"
+        Dim web_url As String = My.Settings.web_url
         Dim co As System.Text.Encoding
         Dim pc_data As String
         Dim pc_count As String

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://auth-server.example/auth")>  _
+        Public ReadOnly Property web_url() As String
+            Get
+                Return CType(Me("web_url"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
