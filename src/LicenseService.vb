@@ -28,15 +28,15 @@ Public Class LicenseService
                       ByVal UserName As String, _
                       ByVal MsgFlag As Integer _
                       ) As Integer Implements IWelvoNo.login
-        Dim flm As New SplashScreen1
+        Dim splash As New SplashScreen1
         Dim chkResult As Integer
         Dim retMsg As String
 
         ' The splash is shown only when MsgFlag is exactly 1. Refresh paints it now, because
         ' the server call below blocks the UI thread until it returns.
         If MsgFlag = 1 Then
-            flm.Show()
-            flm.Refresh()
+            splash.Show()
+            splash.Refresh()
         End If
         retMsg = Nothing
 
@@ -56,7 +56,7 @@ Public Class LicenseService
         ' Closed under the same condition it was shown, so no other MsgFlag value touches the
         ' form.
         If MsgFlag = 1 Then
-            flm.Close()
+            splash.Close()
         End If
 
     End Function
