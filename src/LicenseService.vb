@@ -215,18 +215,17 @@ Public Class LicenseService
         ' Returns 100 when no adapter counts and 101 when the request fails. Otherwise it
         ' returns the number at the start of the server reply, and retMsg gets the rest.
         Dim web_url As String = My.Settings.web_url
-        Dim co As System.Text.Encoding
-        Dim pc_data As String
+        Dim encoding As System.Text.Encoding
         Dim pc_count As String
         Dim post_data As String
         Dim Ni As System.Net.NetworkInformation.NetworkInterface
         Dim prog_no, id, gpass, name, word, login_id, login_pass, retData As String
         Dim nic_cnt As Integer
         Dim pc_str As String
-        Dim Values As Double
+        Dim code As Double
 
         '変数初期化
-        co = System.Text.Encoding.GetEncoding("shift_jis")
+        encoding = System.Text.Encoding.GetEncoding("shift_jis")
         ' Each field becomes "key=value"; e.g. ProgNO 12 gives "id=12". Values are joined as
         ' given.
         prog_no = "prog_no=" & mode                         'プログラム区分
@@ -269,15 +268,14 @@ Public Class LicenseService
 
         End If
         pc_count = "pccount=" & Format(nic_cnt)
-        pc_data = pc_str
         '送信データ作成
         post_data = prog_no & "&" & id & "&" & gpass & "&" & name & "&" & word & "&" & pc_count & "&" & _
-                              pc_data & "&" & login_id & "&" & login_pass
+                              pc_str & "&" & login_id & "&" & login_pass
 
         'Webclientオブジェクトを作成
         Dim wc As New System.Net.WebClient()
         'POSTで送る文字コードを指定する
-        wc.Encoding = co
+        wc.Encoding = encoding
 
         'HTTPプロトコルのヘッダ部を作成
         wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
@@ -297,13 +295,13 @@ Public Class LicenseService
 
         ' Val reads the leading number, e.g. "10" then LF then text gives 10. A reply that
         ' does not start with a number gives 0, which callers accept.
-        Values = Val(retData)
+        code = Val(retData)
         ' The message is everything after the first LF, trimmed. With no LF the whole reply is
         ' kept.
         retMsg = retData.Substring(retData.IndexOf(vbLf) + 1).Trim
 
         ' CInt rounds a fractional code to the nearest integer.
-        Return CInt(Values)         '返却値は正常時0
+        Return CInt(code)         '返却値は正常時0
 
     End Function
     '===================================================
