@@ -313,23 +313,19 @@ Public Class LicenseService
                         ) As String
         ' Encrypts with DPAPI for the current Windows user and returns Base64, so only that
         ' user can decrypt it. Any exception, including Nothing input, returns "".
-        Dim encryptor As System.Text.Encoding
-        Dim MStr() As Byte
-        Dim NStr() As Byte
+        Dim srcBytes() As Byte
+        Dim entropy() As Byte
         Try
             '認証データ取得
-            encryptor = System.Text.Encoding.UTF8
-            MStr = encryptor.GetBytes(strSrc)
+            srcBytes = System.Text.Encoding.UTF8.GetBytes(strSrc)
             ' UnProtectedString must use the same entropy bytes. Changing them makes every
             ' stored value unreadable.
-            NStr = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
+            entropy = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
 
             Dim byteEncrypted As Byte() _
             = System.Security.Cryptography.ProtectedData.Protect( _
-                MStr, NStr, Security.Cryptography.DataProtectionScope.CurrentUser)
-            Dim strEncrypted As String = Convert.ToBase64String(byteEncrypted)
-
-            Return strEncrypted
+                srcBytes, entropy, Security.Cryptography.DataProtectionScope.CurrentUser)
+            Return Convert.ToBase64String(byteEncrypted)
 
         Catch ex As Exception
             Return ""
@@ -343,19 +339,17 @@ Public Class LicenseService
     '===================================================
     Public Function UnProtectedString(ByVal strSrc As String _
                         ) As String
-        Dim NStr() As Byte
+        Dim entropy() As Byte
         Try
             ' Any failure returns "": input that is not Base64, another user's data or
             ' different entropy. That cannot be told apart from an empty original.
             Dim byteDataToDecrypt As Byte() = Convert.FromBase64String(strSrc)
-            NStr = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
+            entropy = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
             Dim decryptedData As Byte() _
                 = System.Security.Cryptography.ProtectedData.Unprotect(byteDataToDecrypt, _
-                                                                        NStr, _
+                                                                        entropy, _
                                                                         Security.Cryptography.DataProtectionScope.CurrentUser)
-            Dim strDecrypted As String = System.Text.Encoding.UTF8.GetString(decryptedData)
-
-            Return strDecrypted
+            Return System.Text.Encoding.UTF8.GetString(decryptedData)
 
         Catch ex As Exception
             Return ""
